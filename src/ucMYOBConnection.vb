@@ -84,8 +84,8 @@ Public Class ucMYOBConnection
 
 #Region "Address Type"
     ''' <summary>
-    ''' Returns 0 when no row matches, and also when the connection or the query fails, because
-    ''' every exception is swallowed here. Callers treat any value of 0 or less as "not found" and
+    ''' Returns 0 when no row matches. A failed connection or query is thrown on to the caller, so
+    ''' it is not taken for "not found". Callers treat any value of 0 or less as "not found" and
     ''' insert the entry.
     ''' </summary>
     Private Function AddressTypeGetIDByName(ByVal strName As String) As Long
@@ -117,6 +117,7 @@ Public Class ucMYOBConnection
 
             End Using
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
@@ -144,6 +145,7 @@ Public Class ucMYOBConnection
             da.InsertCommand.ExecuteNonQuery()
         Catch ex As Exception
             AddressTypeInsert = False
+            myConnection.Close()
             Throw New Exception("User Insert: " & ex.Message)
         End Try
 
@@ -177,6 +179,7 @@ Public Class ucMYOBConnection
 
             End Using
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
@@ -215,6 +218,7 @@ Public Class ucMYOBConnection
 
             End Using
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
@@ -261,6 +265,7 @@ Public Class ucMYOBConnection
 
             End Using
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
@@ -281,6 +286,7 @@ Public Class ucMYOBConnection
             da.InsertCommand.ExecuteNonQuery()
         Catch ex As Exception
             StateInsert = False
+            myConnection.Close()
             Throw New Exception("User Insert: " & ex.Message)
         End Try
 
@@ -316,6 +322,7 @@ Public Class ucMYOBConnection
 
             End Using
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
@@ -336,6 +343,7 @@ Public Class ucMYOBConnection
             da.InsertCommand.ExecuteNonQuery()
         Catch ex As Exception
             PostcodeInsert = False
+            myConnection.Close()
             Throw New Exception("xPostcodes Insert: " & ex.Message)
         End Try
 
@@ -369,6 +377,7 @@ Public Class ucMYOBConnection
 
             End Using
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
@@ -389,6 +398,7 @@ Public Class ucMYOBConnection
             da.InsertCommand.ExecuteNonQuery()
         Catch ex As Exception
             SuburbInsert = False
+            myConnection.Close()
             Throw New Exception("User Insert: " & ex.Message)
         End Try
 
@@ -422,6 +432,7 @@ Public Class ucMYOBConnection
 
             End Using
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
@@ -443,6 +454,7 @@ Public Class ucMYOBConnection
             da.InsertCommand.ExecuteNonQuery()
         Catch ex As Exception
             CountryInsert = False
+            myConnection.Close()
             Throw New Exception("xCountries Insert: " & ex.Message)
         End Try
 
@@ -483,6 +495,7 @@ Public Class ucMYOBConnection
             da.InsertCommand.ExecuteNonQuery()
         Catch ex As Exception
             CompanyInsert = False
+            myConnection.Close()
             Throw New Exception("xPostcodes Insert: " & ex.Message)
         End Try
 
@@ -515,6 +528,7 @@ Public Class ucMYOBConnection
             da.InsertCommand.ExecuteNonQuery()
         Catch ex As Exception
             AddressInsert = False
+            myConnection.Close()
             Throw New Exception("xPostcodes Insert: " & ex.Message)
         End Try
 
@@ -526,8 +540,8 @@ Public Class ucMYOBConnection
     ''' <summary>
     ''' Imports active, non-individual customers as companies of type "Customer", each with at most
     ''' one physical address. Customers whose name already exists as a Customer company are skipped,
-    ''' so running it again adds no duplicates. All errors end the import silently, and the result
-    ''' is never set to True.
+    ''' so running it again adds no duplicates. An error ends the import, shows its message in the
+    ''' status label and returns False; True when every card is done.
     ''' </summary>
     Private Function ImportCustomersFromMYOB() As Boolean
         Dim MYOB As New clsMYOBInterface(gConnectionString)
@@ -555,10 +569,11 @@ Public Class ucMYOBConnection
             ' A non-empty error text from the accounting query stops the import before the
             ' progress bar is touched.
             If Not String.IsNullOrEmpty(strError) Then
-                Exit Function
+                Throw New Exception(strError)
             End If
 
             ProgressBar1.Minimum = 0
+            ProgressBar1.Value = 0
             ' One step per source row. With 0 rows the loop body never runs and the bar stays at
             ' its minimum.
             ProgressBar1.Maximum = dsData.Tables(0).Rows.Count
@@ -629,7 +644,9 @@ Public Class ucMYOBConnection
                     End If
                 End If
             Next
+            ImportCustomersFromMYOB = True
         Catch ex As Exception
+            lblStatus.Text = "Importing Customers failed: " & ex.Message
         End Try
 
     End Function
@@ -658,10 +675,11 @@ Public Class ucMYOBConnection
             strSQL = "SELECT * FROM Suppliers WHERE IsIndividual ='N' AND IsInactive ='N'"
             dsData = MYOB.GetMYOBDataset(strSQL, strError)
             If Not String.IsNullOrEmpty(strError) Then
-                Exit Function
+                Throw New Exception(strError)
             End If
 
             ProgressBar1.Minimum = 0
+            ProgressBar1.Value = 0
             ProgressBar1.Maximum = dsData.Tables(0).Rows.Count
             ProgressBar1.Step = 1
 
@@ -722,7 +740,9 @@ Public Class ucMYOBConnection
                     End If
                 End If
             Next
+            ImportSuppliersFromMYOB = True
         Catch ex As Exception
+            lblStatus.Text = "Importing Suppliers failed: " & ex.Message
         End Try
 
     End Function
@@ -753,6 +773,7 @@ Public Class ucMYOBConnection
 
             End Using
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
@@ -773,6 +794,7 @@ Public Class ucMYOBConnection
             da.InsertCommand.ExecuteNonQuery()
         Catch ex As Exception
             SalutationInsert = False
+            myConnection.Close()
             Throw New Exception("Salutation Insert: " & ex.Message)
         End Try
 
@@ -806,6 +828,7 @@ Public Class ucMYOBConnection
 
             End Using
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
@@ -827,6 +850,7 @@ Public Class ucMYOBConnection
             da.InsertCommand.ExecuteNonQuery()
         Catch ex As Exception
             DepartmentInsert = False
+            myConnection.Close()
             Throw New Exception("xDepartment Insert: " & ex.Message)
         End Try
 
@@ -875,6 +899,7 @@ Public Class ucMYOBConnection
             da.InsertCommand.ExecuteNonQuery()
         Catch ex As Exception
             EmployeesInsert = False
+            myConnection.Close()
             Throw New Exception("xPostcodes Insert: " & ex.Message)
         End Try
 
@@ -899,10 +924,11 @@ Public Class ucMYOBConnection
             strSQL = "SELECT * FROM Employees WHERE IsIndividual ='Y' AND IsInactive ='N'"
             dsData = MYOB.GetMYOBDataset(strSQL, strError)
             If Not String.IsNullOrEmpty(strError) Then
-                Exit Function
+                Throw New Exception(strError)
             End If
 
             ProgressBar1.Minimum = 0
+            ProgressBar1.Value = 0
             ProgressBar1.Maximum = dsData.Tables(0).Rows.Count
             ProgressBar1.Step = 1
 
@@ -932,7 +958,7 @@ Public Class ucMYOBConnection
             ' This is checked after the department step, so a "Default" department may be created
             ' even when no company is available and nothing is imported.
             If lngCompany <= 0 Then
-                Exit Function
+                Throw New Exception("No Internal company to add the employees to")
             End If
 
             'add employee
@@ -962,7 +988,9 @@ Public Class ucMYOBConnection
                 EmployeesInsert(dsData.Tables(0).Rows(i).Item("CardIdentification"), dsData.Tables(0).Rows(i).Item("FirstName"), _
                         dsData.Tables(0).Rows(i).Item("LastName"), lngSalutation, lngCompany, lngDepartment)
             Next
+            ImportEmployeesFromMYOB = True
         Catch ex As Exception
+            lblStatus.Text = "Importing Employees failed: " & ex.Message
         End Try
 
     End Function
@@ -977,21 +1005,21 @@ Public Class ucMYOBConnection
         If blnCustomers Then
             lblStatus.Text = "Importing Customers...  Please Wait..."
             System.Threading.Thread.Sleep(100)
-            ImportCustomersFromMYOB()
+            If Not ImportCustomersFromMYOB() Then Exit Sub
         End If
         If blnSuppliers Then
             lblStatus.Text = "Importing Suppliers...  Please Wait..."
             System.Threading.Thread.Sleep(100)
-            ImportSuppliersFromMYOB()
+            If Not ImportSuppliersFromMYOB() Then Exit Sub
         End If
         If blnEmployees Then
             lblStatus.Text = "Importing Employees...  Please Wait..."
             System.Threading.Thread.Sleep(100)
-            ImportEmployeesFromMYOB()
+            If Not ImportEmployeesFromMYOB() Then Exit Sub
         End If
 
-        ' This is raised after the selected imports whether or not they succeeded, because their
-        ' errors are swallowed inside each import.
+        ' This is raised only when every selected import succeeded. A failed import leaves its
+        ' message in the status label and the click ends there.
         RaiseEvent ClickImport(sender, e)
 
     End Sub

@@ -12,7 +12,7 @@ Public Class ImportTests
         Using database As New TestDatabase()
             database.UseCompanyFile("{MYOAU1001}")
 
-            database.ClickImport(customers:=True)
+            Assert.Equal(1, database.ClickImport(customers:=True))
             database.ClickImport(customers:=True)
 
             Assert.Equal({"CUS001|Harbour Traders Pty Ltd|51 824 753 556|Imported from MYOB|1|Customer",
@@ -62,9 +62,10 @@ Public Class ImportTests
     End Sub
 
     <Fact>
-    Public Sub ImportStopsBeforeAnyCompanyWithoutCompanyFileSettings()
+    Public Sub ImportStopsBeforeAnyCompanyWithoutCompanyFileSettingsAndSaysSo()
         Using database As New TestDatabase()
-            Assert.Equal(1, database.ClickImport(customers:=True))
+            Assert.Equal(0, database.ClickImport(customers:=True, suppliers:=True))
+            Assert.StartsWith("Importing Customers failed: ", database.Status)
 
             Assert.Equal({"Physical Address"}, database.Rows("SELECT AddressTypeName FROM xAddressTypes"))
             Assert.Empty(database.Rows("SELECT CompanyName FROM xCompanies"))

@@ -13,6 +13,8 @@ Public NotInheritable Class TestDatabase
     Public ReadOnly CompanyFile As String
     Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "ucMYOBConnection-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly server As Process
+    ''' <summary>What the control's status label said after the last click.</summary>
+    Public Status As String
 
     Public Sub New()
         Dim root As String = AppDomain.CurrentDomain.BaseDirectory
@@ -69,6 +71,7 @@ Public NotInheritable Class TestDatabase
             form.Controls.Add(control)
             form.Show()
             CType(control.Controls("btnImport"), Button).PerformClick()
+            Status = control.Controls("lblStatus").Text
             form.Close()
         End Using
         Return raised
