@@ -43,7 +43,6 @@ Public Class clsMYOBInterface
             Dim daSelect As OdbcDataAdapter = New OdbcDataAdapter()
             daSelect.SelectCommand = cmdSelect
 
-            Dim dsTemp As DataSet = New DataSet()
             ' Callers read the results from the table named "SELECT".
             daSelect.Fill(ds, "SELECT")
 
@@ -62,7 +61,6 @@ Public Class clsMYOBInterface
     End Function
 
     Private Function ConnectingToMYOB(ByRef strError As String) As Boolean
-        Dim cnn As OdbcConnection = New OdbcConnection
         Dim strConn As String = ""
         Dim strDBLocation As String = ""
         Dim strMYOBLocation As String = ""

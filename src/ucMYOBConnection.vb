@@ -127,7 +127,6 @@ Public Class ucMYOBConnection
     ''' </summary>
     Private Function AddressTypeInsert(ByVal strAddressType As String) As Boolean
         Dim myConnection As New SqlClient.SqlConnection(gConnectionString)
-        Dim intNumberOfRecords As Integer = 0
 
         AddressTypeInsert = True
         Try
@@ -227,7 +226,6 @@ Public Class ucMYOBConnection
     ''' Nothing if the query fails.
     ''' </summary>
     Private Function CompanyGetIDByType(ByVal strType As String) As DataSet
-        Dim intReturnID As Long = 0
         Try
             Dim strSQL As String = "SELECT xCompanies.CompanyID " & _
             "FROM xCompanies INNER JOIN xCompanyTypes ON xCompanies.CompanyTypeID = xCompanyTypes.CompanyTypeID " & _
@@ -271,7 +269,6 @@ Public Class ucMYOBConnection
     End Function
     Private Function StateInsert(ByVal strName As String) As Boolean
         Dim myConnection As New SqlClient.SqlConnection(gConnectionString)
-        Dim intNumberOfRecords As Integer = 0
 
         StateInsert = True
         Try
@@ -328,7 +325,6 @@ Public Class ucMYOBConnection
     End Function
     Private Function PostcodeInsert(ByVal strNo As String) As Boolean
         Dim myConnection As New SqlClient.SqlConnection(gConnectionString)
-        Dim intNumberOfRecords As Integer = 0
 
         PostcodeInsert = True
         Try
@@ -383,7 +379,6 @@ Public Class ucMYOBConnection
     End Function
     Private Function SuburbInsert(ByVal strName As String) As Boolean
         Dim myConnection As New SqlClient.SqlConnection(gConnectionString)
-        Dim intNumberOfRecords As Integer = 0
 
         SuburbInsert = True
         Try
@@ -438,7 +433,6 @@ Public Class ucMYOBConnection
     End Function
     Private Function CountryInsert(ByVal strCode As String, ByVal strName As String) As Boolean
         Dim myConnection As New SqlClient.SqlConnection(gConnectionString)
-        Dim intNumberOfRecords As Integer = 0
 
         CountryInsert = True
         Try
@@ -469,7 +463,6 @@ Public Class ucMYOBConnection
     ''' </summary>
     Private Function CompanyInsert(ByVal strCode As String, ByVal strName As String, ByVal strABN As String, ByVal blnIsActive As Boolean, ByVal strNote As String, ByVal intCoType As Long, ByVal strWebsite As String) As Boolean
         Dim myConnection As New SqlClient.SqlConnection(gConnectionString)
-        Dim intNumberOfRecords As Integer = 0
 
         CompanyInsert = True
         Try
@@ -505,7 +498,6 @@ Public Class ucMYOBConnection
                                    ByVal intSuburbID As Long, ByVal intStateID As Long, ByVal intPostcodeID As Long, _
                                    ByVal intCountryID As Long, ByVal intCoID As Long) As Boolean
         Dim myConnection As New SqlClient.SqlConnection(gConnectionString)
-        Dim intNumberOfRecords As Integer = 0
 
         AddressInsert = True
         Try
@@ -546,7 +538,7 @@ Public Class ucMYOBConnection
     Private Function ImportCustomersFromMYOB() As Boolean
         Dim MYOB As New clsMYOBInterface(gConnectionString)
         Dim dsAdd, dsData As DataSet
-        Dim lngAddressType As Long = 0, lngCountryID As Long, lngSuburbID As Long, lngPostcodeID As Long, lngStateID As Long, lngCoID As Long
+        Dim lngAddressType As Long = 0, lngCountryID As Long, lngSuburbID As Long, lngPostcodeID As Long, lngStateID As Long
         Dim lngType As Long
         Dim lngCompanyID As Long
         Dim strError As String = ""
@@ -658,7 +650,7 @@ Public Class ucMYOBConnection
     Private Function ImportSuppliersFromMYOB() As Boolean
         Dim MYOB As New clsMYOBInterface(gConnectionString)
         Dim dsAdd, dsData As DataSet
-        Dim lngAddressType As Long = 0, lngCountryID As Long, lngSuburbID As Long, lngPostcodeID As Long, lngStateID As Long, lngCoID As Long
+        Dim lngAddressType As Long = 0, lngCountryID As Long, lngSuburbID As Long, lngPostcodeID As Long, lngStateID As Long
         Dim lngType As Long
         Dim lngCompanyID As Long
         Dim strError As String = ""
@@ -779,7 +771,6 @@ Public Class ucMYOBConnection
     End Function
     Private Function SalutationInsert(ByVal strName As String) As Boolean
         Dim myConnection As New SqlClient.SqlConnection(gConnectionString)
-        Dim intNumberOfRecords As Integer = 0
 
         SalutationInsert = True
         Try
@@ -834,7 +825,6 @@ Public Class ucMYOBConnection
     End Function
     Private Function DepartmentInsert(ByVal strCode As String, ByVal strName As String) As Boolean
         Dim myConnection As New SqlClient.SqlConnection(gConnectionString)
-        Dim intNumberOfRecords As Integer = 0
 
         DepartmentInsert = True
         Try
@@ -866,7 +856,6 @@ Public Class ucMYOBConnection
     Private Function EmployeesInsert(ByVal strCode As String, ByVal strFirstName As String, ByVal strLastName As String, _
                                 ByVal lngSalutationID As Long, ByVal lngCompanyID As Long, ByVal lngDepartmentID As Long) As Boolean
         Dim myConnection As New SqlClient.SqlConnection(gConnectionString)
-        Dim intNumberOfRecords As Integer = 0
         EmployeesInsert = True
         Try
             Dim da As New SqlClient.SqlDataAdapter()
