@@ -71,7 +71,7 @@ Public Class clsMYOBInterface
 
         Dim strQry2 As String = ""
         Dim dsSQLConnections As DataSet
-        Dim lngTotalDebitors As Integer
+        Dim intRow As Integer
 
         If blnUseSQL Then
             strQry2 = "SELECT ConfigurationKey, ConfigurationValue FROM xConfigurations WHERE (ConfigurationKey LIKE 'MYOB%') ORDER BY ConfigurationKey"
@@ -79,20 +79,20 @@ Public Class clsMYOBInterface
 
             ' Keys not listed below are ignored, a missing key leaves its value empty, and a
             ' repeated key keeps the last row read.
-            For lngTotalDebitors = 0 To dsSQLConnections.Tables(0).Rows.Count - 1
-                Select Case dsSQLConnections.Tables(0).Rows(lngTotalDebitors)("ConfigurationKey")
+            For intRow = 0 To dsSQLConnections.Tables(0).Rows.Count - 1
+                Select Case dsSQLConnections.Tables(0).Rows(intRow)("ConfigurationKey")
                     Case "MYOBDatabase"
-                        strDBLocation = dsSQLConnections.Tables(0).Rows(lngTotalDebitors)("ConfigurationValue")
+                        strDBLocation = dsSQLConnections.Tables(0).Rows(intRow)("ConfigurationValue")
                     Case "MYOBExecutable"
-                        strMYOBLocation = dsSQLConnections.Tables(0).Rows(lngTotalDebitors)("ConfigurationValue")
+                        strMYOBLocation = dsSQLConnections.Tables(0).Rows(intRow)("ConfigurationValue")
                     Case "MYOBKEY"
-                        strMYOBKEY = dsSQLConnections.Tables(0).Rows(lngTotalDebitors)("ConfigurationValue")
+                        strMYOBKEY = dsSQLConnections.Tables(0).Rows(intRow)("ConfigurationValue")
                     Case "MYOBUser"
-                        strMYOBUser = dsSQLConnections.Tables(0).Rows(lngTotalDebitors)("ConfigurationValue")
+                        strMYOBUser = dsSQLConnections.Tables(0).Rows(intRow)("ConfigurationValue")
                     Case "MYOBPassword"
-                        strMYOBPassword = dsSQLConnections.Tables(0).Rows(lngTotalDebitors)("ConfigurationValue")
+                        strMYOBPassword = dsSQLConnections.Tables(0).Rows(intRow)("ConfigurationValue")
                     Case "MYOBDriver"
-                        strProvider = dsSQLConnections.Tables(0).Rows(lngTotalDebitors)("ConfigurationValue")
+                        strProvider = dsSQLConnections.Tables(0).Rows(intRow)("ConfigurationValue")
                 End Select
             Next
         Else

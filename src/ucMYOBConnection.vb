@@ -903,7 +903,7 @@ Public Class ucMYOBConnection
     ''' </summary>
     Private Function ImportEmployeesFromMYOB() As Boolean
         Dim MYOB As New clsMYOBInterface(gConnectionString)
-        Dim dsAdd, dsData As DataSet
+        Dim dsInternal, dsData As DataSet
         Dim lngCompany As Long, lngDepartment, lngSalutation As Long, lngType As Long
         Dim strError As String = ""
         Dim strSQL As String
@@ -928,13 +928,13 @@ Public Class ucMYOBConnection
 
             ' If the query fails this returns Nothing. The .Tables access then throws, and the
             ' outer Catch ends the import.
-            dsAdd = CompanyGetIDByType("Internal")
-            If dsAdd.Tables(0).Rows.Count <= 0 Then
+            dsInternal = CompanyGetIDByType("Internal")
+            If dsInternal.Tables(0).Rows.Count <= 0 Then
                 CompanyInsert("", "Default", "", True, "Default Generated", lngType, "")
                 lngCompany = CompanyGetIDByName("Default", "Internal")
             Else
                 ' With several internal companies, all employees go under the first row returned.
-                lngCompany = dsAdd.Tables(0).Rows(0).Item("CompanyID")
+                lngCompany = dsInternal.Tables(0).Rows(0).Item("CompanyID")
             End If
 
             ' The department is created with "Default" as both its code and its name.
